@@ -2365,6 +2365,84 @@ SkipSettings:
     End Function
 
     ''' <summary>
+    ''' load the heli configurations from the ini files saveHelicopters writes
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub loadHelicopters()
+        ' Sections are read from 1 while they are there. Mini rocket sections fill
+        ' miniRocketsSetting and rocket sections fill rockets.
+        Dim path As String = ".\Scripts\HeliFiles\Helicopters\"
+        Dim files() As String = IO.Directory.GetFiles(path, "heli_*.ini")
+        Array.Sort(files)
+        For Each tmpFile As String In files
+            iniFile = tmpFile
+            Dim tmpHeli As New Heli
+            tmpHeli.model_name = ReadINI("model_name", "general", "")
+            tmpHeli.model = tmpHeli.model_name
+            tmpHeli.display_name = ReadINI("display_name", "general", "")
+            tmpHeli.soundShootCannon = ReadINI("soundShootCannon", "general", tmpHeli.soundShootCannon)
+            tmpHeli.img_file = ReadINI("img_file", "general", "")
+            tmpHeli.enemy = ReadINI("enemy", "general", "0") = "1"
+            ' A preview image is looked for beside the ini file.
+            If tmpHeli.img_file <> "" AndAlso IO.File.Exists(IO.Path.GetDirectoryName(tmpFile) & "\" & tmpHeli.img_file) Then
+                tmpHeli.texPreview = New Texture(File.ReadAllBytes(IO.Path.GetDirectoryName(tmpFile) & "\" & tmpHeli.img_file))
+                tmpHeli.drawSprite = True
+            End If
+            Dim c As Int16 = 1
+            While ReadINI("enabled", "camera_" & c.ToString(), "") <> ""
+                Dim lastCam As New CustomCamera
+                lastCam.enabled = ReadINI("enabled", "camera_" & c.ToString(), "1") = "1"
+                lastCam.offset = ReadINIOffset("camera_" & c.ToString())
+                tmpHeli.cameras.Add(lastCam)
+                c = c + 1
+            End While
+            c = 1
+            While ReadINI("enabled", "cannon_" & c.ToString(), "") <> ""
+                Dim lastCannon As New Cannon
+                lastCannon.enabled = ReadINI("enabled", "cannon_" & c.ToString(), "1") = "1"
+                lastCannon.offset = ReadINIOffset("cannon_" & c.ToString())
+                lastCannon.damage = ReadINI("damage", "cannon_" & c.ToString(), lastCannon.damage)
+                lastCannon.shootFXSize = ReadINI("shootFXSize", "cannon_" & c.ToString(), lastCannon.shootFXSize)
+                lastCannon.shootOrder = ReadINI("shootOrder", "cannon_" & c.ToString(), lastCannon.shootOrder)
+                lastCannon.traceFXSize = ReadINI("traceFXSize", "cannon_" & c.ToString(), lastCannon.traceFXSize)
+                tmpHeli.cannons.Add(lastCannon)
+                c = c + 1
+            End While
+            c = 1
+            While ReadINI("enabled", "minirocket_" & c.ToString(), "") <> ""
+                tmpHeli.miniRocketsSetting.Add(ReadINIRocket("minirocket_" & c.ToString()))
+                c = c + 1
+            End While
+            c = 1
+            While ReadINI("enabled", "rocket_" & c.ToString(), "") <> ""
+                tmpHeli.rockets.Add(ReadINIRocket("rocket_" & c.ToString()))
+                c = c + 1
+            End While
+            HeliList.Add(tmpHeli)
+        Next
+    End Sub
+
+    Private Function ReadINIOffset(ByVal section_name As String) As Vector3
+        Return New Vector3(ReadINI("x", section_name, "0"), ReadINI("y", section_name, "0"), ReadINI("z", section_name, "0"))
+    End Function
+
+    Private Function ReadINIRocket(ByVal section_name As String) As Rocket
+        Dim lastR As New Rocket
+        lastR.enabled = ReadINI("enabled", section_name, "1") = "1"
+        lastR.attachOffset = ReadINIOffset(section_name)
+        lastR.explodeMulti = ReadINI("explodeMulti", section_name, lastR.explodeMulti)
+        lastR.flightSpeedMulti = ReadINI("flightSpeedMulti", section_name, lastR.flightSpeedMulti)
+        lastR.SimpleRocket = ReadINI("SimpleRocket", section_name, "1") = "1"
+        lastR.model_name = ReadINI("model_name", section_name, lastR.model_name)
+        lastR.trailSize = ReadINI("trailSize", section_name, lastR.trailSize)
+        lastR.visibleWhenIdle = ReadINI("visibleWhenIdle", section_name, lastR.visibleWhenIdle)
+        lastR.visibleWhenFired = ReadINI("visibleWhenFired", section_name, lastR.visibleWhenFired)
+        lastR.flightSound = ReadINI("flightSound", section_name, lastR.flightSound)
+        lastR.shootSound = ReadINI("shootSound", section_name, lastR.shootSound)
+        Return lastR
+    End Function
+
+    ''' <summary>
     ''' save the heli changes to ini files
     ''' </summary>
     ''' <param name="especific_heli"></param>
@@ -2482,7 +2560,7 @@ SkipSettings:
     ''' </summary>
     Private Function ReadINI(ByVal key_name As String, ByVal section_name As String, ByVal default_value As String) As String
         'read ini content
-        Dim sSave As New Text.StringBuilder(500) : GetPrivateProfileString(section_name, key_name, default_value, sSave, 500, iniFile) : Return sSave.ToString
+        Dim sSave As New StringBuilder(500) : GetPrivateProfileString(section_name, key_name, default_value, sSave, 500, iniFile) : Return sSave.ToString
     End Function
 
     Private Sub WriteINI(ByVal key_name As String, ByVal section_name As String, ByVal value As String)
@@ -2502,7 +2580,7 @@ SkipSettings:
     Private Declare Auto Function GetPrivateProfileString Lib "Kernel32" (ByVal lpAppName As String, _
                                                                         ByVal lpKeyName As String, _
                                                                         ByVal lpDefault As String, _
-                                                                        ByVal lpReturnedString As Text.StringBuilder, _
+                                                                        ByVal lpReturnedString As StringBuilder, _
                                                                         ByVal nSize As Integer, _
                                                                         ByVal lpFileName As String) As Integer
 
