@@ -2031,6 +2031,7 @@ SkipSettings:
                             Game.Console.Print("creating heli")
                             myHeli = New Heli
                             myHeli.model_name = Player.Character.CurrentVehicle.Model.ToString
+                            myHeli.model = Player.Character.CurrentVehicle.Model
                             myHeli.display_name = "my_new_heli"
                             'configure cameras
                             Game.Console.Print("creating cameras")

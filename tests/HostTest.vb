@@ -57,9 +57,14 @@ Public MustInherit Class HostTest
 
     ''' <summary>Runs the host lines and returns what was printed meanwhile.</summary>
     Protected Function Run(ByVal ParamArray lines() As String) As String
+        Return RunOn(host, lines)
+    End Function
+
+    ''' <summary>The same for another host, e.g. a second script instance in this game folder.</summary>
+    Protected Function RunOn(ByVal other As Host, ByVal ParamArray lines() As String) As String
         output.GetStringBuilder().Clear()
         For Each line As String In lines
-            host.Run(line)
+            other.Run(line)
         Next
         Dim text As String = output.ToString()
         Assert.True(Not text.Contains("exception in script"), text.Substring(Math.Max(0, text.IndexOf("exception in script"))))
