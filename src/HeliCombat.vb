@@ -157,6 +157,12 @@ Partial Public Class HeliCombat
         If Exists(Game.DefaultCamera) Then
             camAux.FOV = Game.DefaultCamera.FOV
         End If
+        'gunner weapon shown in the gunner cams, hidden and frozen until then
+        gunnerWeaponModel = Settings.GetValueString("gunnerWeaponModel", "general", "w_m4")
+        gunnerWeapon = World.CreateObject(gunnerWeaponModel, Vector3.Zero)
+        gunnerWeapon.Visible = False
+        gunnerWeapon.FreezePosition = True
+        Native.Function.Call("set_object_collision", gunnerWeapon, False)
 
         loadHelicopters()
 
