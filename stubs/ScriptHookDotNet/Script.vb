@@ -121,9 +121,16 @@ Namespace GTA
 
         Friend Sub New(ByVal file As String)
             Me.file = file
-            If Not IO.File.Exists(file) Then Return
+            ' Opened rather than tested with File.Exists: with MONO_IOMAP only opening finds a
+            ' file that was saved into Scripts/ for scripts/.
+            Dim lines() As String
+            Try
+                lines = IO.File.ReadAllLines(file)
+            Catch ex As IOException
+                Return
+            End Try
             Dim category As String = ""
-            For Each line As String In IO.File.ReadAllLines(file)
+            For Each line As String In lines
                 line = line.Trim()
                 If line.StartsWith("[") AndAlso line.EndsWith("]") Then
                     category = line.Substring(1, line.Length - 2)
