@@ -60,11 +60,12 @@ Public Class Host
                     End If
                 Case "exit"
                     Dim me_ As Ped = Game.LocalPlayer.Character
-                    If me_.CurrentVehicle IsNot Nothing Then
-                        me_.Position = me_.CurrentVehicle.GetOffsetPosition(Vector3.RelativeLeft * 3).ToGround()
-                        Console.WriteLine("player left " & me_.CurrentVehicle.ToString())
+                    Dim left As Vehicle = me_.CurrentVehicle
+                    If left IsNot Nothing Then
                         me_.Detach()
                         me_.CurrentVehicle = Nothing
+                        me_.Position = left.GetOffsetPosition(Vector3.RelativeLeft * 3).ToGround()
+                        Console.WriteLine("player left " & left.ToString())
                     End If
                 Case "episode"
                     Game.CurrentEpisode = DirectCast([Enum].Parse(GetType(GameEpisode), words(1), True), GameEpisode)

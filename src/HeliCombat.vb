@@ -2391,8 +2391,9 @@ SkipSettings:
             tmpHeli.img_file = ReadINI("img_file", "general", "")
             tmpHeli.enemy = ReadINI("enemy", "general", "0") = "1"
             ' A preview image is looked for beside the ini file.
-            If tmpHeli.img_file <> "" AndAlso IO.File.Exists(IO.Path.GetDirectoryName(tmpFile) & "\" & tmpHeli.img_file) Then
-                tmpHeli.texPreview = New Texture(File.ReadAllBytes(IO.Path.GetDirectoryName(tmpFile) & "\" & tmpHeli.img_file))
+            Dim imgPath As String = IO.Path.GetDirectoryName(tmpFile) & "\" & tmpHeli.img_file
+            If tmpHeli.img_file <> "" AndAlso IO.File.Exists(imgPath) Then
+                tmpHeli.texPreview = New Texture(File.ReadAllBytes(imgPath))
                 tmpHeli.drawSprite = True
             End If
             Dim c As Int16 = 1

@@ -150,7 +150,7 @@ Namespace GTA
     Public Class Ped
         Inherits Entity
         Friend seated As Boolean = False
-        Private vehicle As Vehicle = Nothing
+        Private inVehicle As Vehicle = Nothing
         Private armour As Integer = 0
         Public Property WantedByPolice As Boolean = True
         Public Property PreventRagdoll As Boolean = False
@@ -185,10 +185,10 @@ Namespace GTA
         ''' <summary>Set alone (by the host) it means getting in or out, not seated.</summary>
         Public Property CurrentVehicle As Vehicle
             Get
-                Return vehicle
+                Return inVehicle
             End Get
             Set(ByVal value As Vehicle)
-                vehicle = value
+                inVehicle = value
                 seated = False
             End Set
         End Property
