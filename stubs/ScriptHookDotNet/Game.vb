@@ -182,6 +182,7 @@ Namespace GTA
                     Case "SET_OBJECT_RECORDS_COLLISIONS"
                         DirectCast(args(0), [Object]).recordsCollisions = CBool(args(1))
                     Case "HAS_OBJECT_COLLIDED_WITH_ANYTHING"
+                        ' The ground, a vehicle or a standing ped; a dead ped lies flat and stops nothing.
                         Dim o As [Object] = DirectCast(args(0), [Object])
                         Return o.recordsCollisions AndAlso (o.Position.Z <= 0 OrElse
                             World.entities.Any(Function(e) (TypeOf e Is Vehicle OrElse (TypeOf e Is Ped AndAlso e.Health > 0)) AndAlso e.Position.DistanceTo(o.Position) <= 3))
