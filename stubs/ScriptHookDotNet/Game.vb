@@ -245,13 +245,11 @@ Namespace GTA
         Private ReadOnly id As Integer
         Private isEnabled As Boolean = False
         Public Property Intensity As Single
-        Public Property Range As Single
         Public Property Position As Vector3
 
         Public Sub New(ByVal color As Drawing.Color, ByVal range As Single, ByVal intensity As Single)
             lastId += 1
             id = lastId
-            Me.Range = range
             Me.Intensity = intensity
         End Sub
 

@@ -36,7 +36,7 @@ Namespace GTA
             Return New Vector3(a.X * f, a.Y * f, a.Z * f)
         End Operator
 
-        Public ReadOnly Property Length As Single
+        Friend ReadOnly Property Length As Single
             Get
                 Return CSng(Math.Sqrt(X * X + Y * Y + Z * Z))
             End Get
