@@ -18,16 +18,19 @@ Public Class Host
                         Game.Mouse.Movement = Drawing.PointF.Empty
                     Next
                 Case "key"
-                    Game.HeldKeys.Add(ParseKey(words(1)))
-                    Guard(Sub() Script.RaiseKeyDown(ParseKey(words(1))))
-                    Guard(Sub() Script.RaiseKeyUp(ParseKey(words(1))))
-                    Game.HeldKeys.Remove(ParseKey(words(1)))
+                    Dim key As Keys = ParseKey(words(1))
+                    Game.HeldKeys.Add(key)
+                    Guard(Sub() Script.RaiseKeyDown(key))
+                    Guard(Sub() Script.RaiseKeyUp(key))
+                    Game.HeldKeys.Remove(key)
                 Case "hold"
-                    Game.HeldKeys.Add(ParseKey(words(1)))
-                    Guard(Sub() Script.RaiseKeyDown(ParseKey(words(1))))
+                    Dim key As Keys = ParseKey(words(1))
+                    Game.HeldKeys.Add(key)
+                    Guard(Sub() Script.RaiseKeyDown(key))
                 Case "release"
-                    Guard(Sub() Script.RaiseKeyUp(ParseKey(words(1))))
-                    Game.HeldKeys.Remove(ParseKey(words(1)))
+                    Dim key As Keys = ParseKey(words(1))
+                    Guard(Sub() Script.RaiseKeyUp(key))
+                    Game.HeldKeys.Remove(key)
                 Case "console"
                     Guard(Sub() Script.RaiseConsoleCommand(line.Trim().Substring(7)))
                 Case "draw"
