@@ -102,6 +102,7 @@ Partial Public Class HeliCombat
     Dim Gunner1UseTime As Double = 0
     Dim Gunner2UseTime As Double = 0
     Dim ShootingTime As Double = 0      'wait to change gun use time base
+    Dim timeWaitShootRocket As Double = 0   'wait between rockets of the general shoot key, 150 as for the pad
     Dim timeCheckGunUseTime As Double = 0
     Dim bBlinkGunIcon As Boolean = False
 
@@ -613,14 +614,15 @@ Partial Public Class HeliCombat
                 currentGun = 2
             End If
             If key = hkShoot Then
-                If currentGun = 0 Then  'cannon
-                    myHeli.shootCannon(Helper.RotationToDirection(myHeli.heli.Rotation))
+                If currentGun = 0 AndAlso hkShoot <> hkShootCannon Then  'cannon, with its heat as above
+                    shootGun(hkShootCannon)
                 End If
                 If currentGun = 1 Then  'minirocket
                     myHeli.shootMiniRocket(Helper.RotationToDirection(myHeli.heli.Rotation))
                 End If
-                If currentGun = 2 Then  'rocket
+                If currentGun = 2 AndAlso timeWaitShootRocket <= 0 Then  'rocket
                     myHeli.shootRocket(actualTarget, Helper.RotationToDirection(myHeli.heli.Rotation), True)
+                    timeWaitShootRocket = 150
                 End If
             End If
         End If
@@ -970,6 +972,9 @@ Partial Public Class HeliCombat
                     If ShootingTime > 0 Then
                         ShootingTime = ShootingTime - intervalFix()
                     End If
+                    If timeWaitShootRocket > 0 Then
+                        timeWaitShootRocket = timeWaitShootRocket - intervalFix()
+                    End If
                     'only decrese gun warm up if is using cannon and not shooting
                     If currentGun = 0 OrElse camMode >= myHeli.cameras.Count - 1 Then 'if guner cam then always warm cannon dcrease
                         ' Cooling needs the cannon selected or a gunner view, and ShootingTime
@@ -1226,7 +1231,7 @@ Partial Public Class HeliCombat
 
 
                                                 Else
-                                                    myHeli.timeWaitShootCannon = myHeli.timeWaitShoot
+                                                    myHeli.timeWaitShootCannon = myHeli.timeWaitShootCannon - intervalFix()
 
                                                 End If
                                             End If
@@ -1400,8 +1405,8 @@ Partial Public Class HeliCombat
                             Exit For
                         End If
                     Next
-                    ' A new ped takes over the first entry whose ped is gone before a new entry is
-                    ' made.
+                    ' A new ped takes over the place of the first entry whose ped is gone, with
+                    ' fresh lights, before a new entry is made.
                     If Not foundInList Then
                         For Each tmpNV As NVPed In NVPedList
                             If Not Exists(tmpNV.p) Then
@@ -1415,7 +1420,7 @@ Partial Public Class HeliCombat
                             newNV.p = tmpPed
                             NVPedList.Add(newNV)
                         Else
-                            NVPedList(NVPedList.IndexOf(newNV)).p = tmpPed
+                            NVPedList(NVPedList.IndexOf(newNV)) = New NVPed With {.p = tmpPed}
                         End If
                     End If
                 End If
@@ -1453,7 +1458,7 @@ Partial Public Class HeliCombat
                             newVeh.v = tmpVeh
                             NVVehList.Add(newVeh)
                         Else
-                            NVVehList(NVVehList.IndexOf(newVeh)).v = tmpVeh
+                            NVVehList(NVVehList.IndexOf(newVeh)) = New NVVeh With {.v = tmpVeh}
                         End If
                     End If
                 End If
@@ -1542,11 +1547,14 @@ Partial Public Class HeliCombat
 
                                                 For Each tmpR As Rocket In tmpHeli.rockets
                                                     Dim rocketAux As Rocket
-                                                    ' Reuses an idle rocket whose object still exists.
-                                                    ' Otherwise a new Rocket gets its object created by
-                                                    ' hide().
+                                                    ' Takes the object of an idle rocket whose object
+                                                    ' still exists; that rocket may still belong to a
+                                                    ' configuration, so it keeps none. Otherwise the new
+                                                    ' Rocket gets its object created by hide().
                                                     If idleRockets.Count > 0 AndAlso Exists(idleRockets(0).r) Then
-                                                        rocketAux = idleRockets(0)
+                                                        rocketAux = New Rocket
+                                                        rocketAux.r = idleRockets(0).r
+                                                        idleRockets(0).r = Nothing
                                                         idleRockets.RemoveAt(0)
                                                     Else
                                                         rocketAux = New Rocket
@@ -1909,10 +1917,13 @@ Partial Public Class HeliCombat
             For Each tmpR As Rocket In myHeli.rockets
                 tmpR.rocket_heli = myHeli
 
-                ' Same pooling for rockets. Each one is hidden before attach, so attach starts
+                ' Same pooling for rockets, but the object moves: the pooled rocket keeps none,
+                ' so no two rockets share one. Each one is hidden before attach, so attach starts
                 ' from a reset state.
                 If idleRockets.Count > 0 AndAlso Exists(idleRockets(0).r) Then
-                    tmpR.r = idleRockets(0).r
+                    Dim pooledObject As GTA.Object = idleRockets(0).r
+                    idleRockets(0).r = Nothing
+                    tmpR.r = pooledObject
                     idleRockets.RemoveAt(0)
                 End If
                 tmpR.mineRocket = True
@@ -2015,11 +2026,19 @@ SkipSettings:
 
     Private Sub console_CMD(ByVal sender As Object, ByVal e As GTA.ConsoleEventArgs) Handles MyBase.ConsoleCommand
         If e.Command = "heliedit" Then
-            ' Entering or leaving heliedit clears the wanted level and the enemy list.
+            ' Entering or leaving heliedit clears the wanted level and the enemy list, with the
+            ' enemies' blips and rockets.
             Native.Function.Call("ALTER_WANTED_LEVEL", Player, 6)
             Native.Function.Call("APPLY_WANTED_LEVEL_CHANGE_NOW", Player)
             Player.WantedLevel = 0
             Player.Character.WantedByPolice = False
+            For Each tmpHeli As Heli In EnemyHeliList
+                If Exists(tmpHeli.tblip) Then tmpHeli.tblip.Delete()
+                For Each lastRocket As Rocket In tmpHeli.rockets
+                    lastRocket.hide()
+                    idleRockets.Add(lastRocket)
+                Next
+            Next
             EnemyHeliList.Clear()
             bEditMode = Not bEditMode
             If bEditMode Then
@@ -2128,6 +2147,9 @@ SkipSettings:
                             ' Passing the configuration skips the model lookup in setHeli.
                             setHeli(myHeli)
                             Game.Console.Print("This helicopter don't have an config, an new config was created: " & myHeli.display_name.ToString)
+                        Else
+                            Game.Console.Print("Enter in an helicopter first...")
+                            bEditMode = False
                         End If
                     End If
                     If bEditMode AndAlso Exists(myHeli) Then
@@ -2144,6 +2166,7 @@ SkipSettings:
                     End If
                 End If
             Else
+                Player.CanControlCharacter = True
                 If Exists(myHeli) AndAlso Exists(myHeli.heli) Then
                     myHeli.heli.FreezePosition = False
                     myHeli.heli.MakeProofTo(False, False, False, False, False)      'MakeProof = False
@@ -2282,11 +2305,9 @@ SkipSettings:
             ' Cannon heat is shown for the cannon and in gunner views.
             If currentGun = 0 OrElse camMode >= myHeli.cameras.Count - 1 Then   'if cannon for galm attack
                 gunUseTime = CannonUseTime
-            End If
-            If currentGun = 1 Then
+            ElseIf currentGun = 1 Then
                 gunUseTime = HellFireUseTime
-            End If
-            If currentGun = 2 Then
+            ElseIf currentGun = 2 Then
                 gunUseTime = RocketUseTime
             End If
 
@@ -2362,13 +2383,14 @@ SkipSettings:
     End Sub
 
     ''' <summary>
-    ''' Scales each timer step by frame rate. At 25 FPS it returns 10, at 30 FPS 12, at 50 FPS 20.
-    ''' Every countdown here subtracts this once per tick, so a 500 timer lasts 50 ticks at 25 FPS
-    ''' and 25 ticks at 50 FPS. At 0 FPS no countdown moves.
+    ''' Scales each timer step by frame rate. At 25 FPS it returns 10, at 50 FPS 5. Every
+    ''' countdown here subtracts this once per tick, so a 500 timer lasts 50 ticks at 25 FPS and
+    ''' 100 ticks at 50 FPS, the same time. At 0 FPS no countdown moves.
     ''' </summary>
     Public Shared Function intervalFix() As Double
         'this function fix some action durability if fps will be limited to 30/60 
-        Return (10 * (Game.FPS / 25.0F))
+        If Game.FPS = 0 Then Return 0
+        Return (10 * (25.0F / Game.FPS))
     End Function
 
     ''' <summary>

@@ -40,6 +40,8 @@ Public Class CameraTests
         Dim lights As String = Run("key X", "tick 2", "draw")
         Assert.Equal(5, Count(lights, " on at "))
         Assert.Contains("DrawRectangle 960 540 1920x1080 argb(150,0,75,0)", lights)
+        World.GetAllPeds().First(Function(p) p IsNot Player).Delete()
+        Assert.Equal(2, Count(Run("ped 5 30 0", "tick 31"), " on at "))
         Dim off As String = Run("key N", "tick 31", "draw")
         Assert.Equal(5, Count(off, " off" & vbLf))
         Assert.DoesNotContain("DrawRectangle", off)
@@ -79,6 +81,10 @@ Public Class CameraTests
         Assert.Equal(-70, GunnerRotation().X)
         Run("mouse 0 -9", "tick")
         Assert.Equal(-5, GunnerRotation().X)
+
+        ' A configuration's fire interval of 30 counts down 10 a tick: a shot every fourth tick.
+        Field("myHeli").GetType().GetField("timeWaitShoot").SetValue(Field("myHeli"), 30.0)
+        Assert.Equal(6, Count(Run("hold Space", "tick 5", "release Space"), "native FIRE_SINGLE_BULLET("))
     End Sub
 
     <Fact>

@@ -15,6 +15,13 @@ Public Class EditTests
         Dim onFoot As String = Run("tick 60", "console heliedit", "draw")
         Assert.Contains("console: Enter in an helicopter first...", onFoot)
         Assert.DoesNotContain("Helicopter edit mode", onFoot)
+        Run("vehicle police 0 8 0", "enter", "tick 60")
+        Dim car As Vehicle = Player.CurrentVehicle
+        Dim inCar As String = Run("console heliedit", "draw", "key Down")
+        Assert.Contains("console: Enter in an helicopter first...", inCar)
+        Assert.DoesNotContain("Helicopter edit mode", inCar)
+        Run("exit", "tick")
+        car.Delete()
 
         Dim heli As Vehicle = InMaverick()
         Dim edit As String = Run("console heliedit", "draw")
@@ -29,7 +36,9 @@ Public Class EditTests
             Assert.Contains("[" & section & "]", ini)
         Next
         Assert.DoesNotContain("[camera_6]", ini)
+        Assert.False(Game.LocalPlayer.CanControlCharacter)
         Run("console heliedit")
+        Assert.True(Game.LocalPlayer.CanControlCharacter)
         Assert.False(heli.FreezePosition)
         Assert.Same(Player, heli.GetPedOnSeat(VehicleSeat.Driver))
 

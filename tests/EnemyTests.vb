@@ -37,6 +37,15 @@ Public Class EnemyTests
     End Sub
 
     <Fact>
+    Public Sub AnEnemyTakesOnlyIdleRocketObjectsSoReentryKeepsEveryRocketApart()
+        Run("tick 60", "vehicle annihl 0 8 0", "enter", "tick 60", "exit", "tick", "wanted 6", "vehicle polmav 0 100 20 180 driver", "tick 110",
+            "enter", "tick 60")
+        Dim mine As IList = DirectCast(Field("rockets", Field("myHeli")), IList)
+        Dim objects = EnemyRockets().Cast(Of Object)().Concat(mine.Cast(Of Object)()).Select(Function(r) Field("r", r))
+        Assert.Equal(10, objects.Distinct().Count())
+    End Sub
+
+    <Fact>
     Public Sub EnemiesAimCannonsAtThePlayerAndRocketsOnlyWhenAllowed()
         Dim enemy As Vehicle = TrackedEnemy(0, 100, 20, 180, 3)
         Dim cannon As String = "TRIGGER_PTFX_ON_veh(muz_minigun, " & enemy.ToString()

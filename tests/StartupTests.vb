@@ -21,6 +21,12 @@ Public Class StartupTests
         Dim menu As String = Run("key Subtract", "draw")
         Assert.Contains("DrawText ""annihilator""", menu)
         Assert.Contains("DrawText ""police_maverick""", menu)
+
+        ' At 50 FPS ticks come twice as often, so the load wait takes twice the ticks.
+        Game.FPS = 50
+        Dim faster As New Host()
+        Assert.DoesNotContain("loaded.", RunOn(faster, "tick 99"))
+        Assert.Contains("console: Heli Combat script loaded.", RunOn(faster, "tick"))
     End Sub
 
     <Fact>

@@ -6,7 +6,7 @@ Namespace GTA
 
     Public NotInheritable Class Game
         Friend Shared ReadOnly Random As New Random()
-        Public Shared ReadOnly Property FPS As Single = 25
+        Public Shared Property FPS As Single = 25
         Public Shared ReadOnly Property Resolution As New Drawing.Size(1920, 1080)
         Public Shared Property CurrentEpisode As GameEpisode = GameEpisode.GTAIV
         Public Shared ReadOnly Property Console As New GameConsole()
@@ -26,6 +26,7 @@ Namespace GTA
             World.entities.Clear()
             HeldKeys.Clear()
             CurrentEpisode = GameEpisode.GTAIV
+            FPS = 25
             Mouse.Movement = Drawing.PointF.Empty
             activeCamera = Nothing
             defaultCam = New Camera(True)
