@@ -82,6 +82,7 @@ Partial Public Class HeliCombat
     Dim bDrawMissileAlarm As Boolean
     Dim timeGettingIntoAVehicle As Double = 0   'wait a bit to be sure that the player is really getting into the vehicle
     Dim sndWarning As New SoundPlayer
+    Dim bWarningSounding As Boolean     'an enemy rocket homed on the last tick, so the warning has been started
 
     Dim texCR As Texture                'draw the helicopter collective ring   
     Dim texMissileAlarm As Texture      'draw an alarm when enemy fire rocket on player
@@ -1605,6 +1606,7 @@ Partial Public Class HeliCombat
 
     Private Sub enemyTick()
         Dim fDist As Double = 0
+        Dim bRocketHoming As Boolean = False
         If timeWaitCheckEnemyAim > 0 Then
             timeWaitCheckEnemyAim = timeWaitCheckEnemyAim - intervalFix()
         End If
@@ -1752,7 +1754,8 @@ Partial Public Class HeliCombat
                     Next
 
                     ' Any enemy rocket still homing (locked) sets off the warning sound and HUD
-                    ' alarm, but only while the player is in the custom heli.
+                    ' alarm, but only while the player is in the custom heli. The sound starts
+                    ' once, after the loop, when the first homing rocket shows.
                     Dim rocketNearPlayer As Boolean = False
                     'run enemy rockets moviment and check if the player is the target
                     For Each tmpR As Rocket In EnemyHeliList(i).rockets
@@ -1766,7 +1769,7 @@ Partial Public Class HeliCombat
 
                     If isInHeli() Then
                         If rocketNearPlayer Then
-                            sndWarning.Play()
+                            bRocketHoming = True
                             bDrawMissileAlarm = True
                         End If
                     Else
@@ -1775,6 +1778,10 @@ Partial Public Class HeliCombat
                     'End rocket attack player
                 End If
             Next
+            If bRocketHoming AndAlso Not bWarningSounding Then
+                sndWarning.Play()
+            End If
+            bWarningSounding = bRocketHoming
         Catch
         End Try
     End Sub
