@@ -230,14 +230,10 @@ Partial Public Class HeliCombat
         Return Settings.GetValueString(hk, section)
     End Function
 
-    ''' <summary>
-    ''' def is typed VariantType but receives plain numbers such as 3000 or a resolution. CInt
-    ''' writes them back as that number.
-    ''' </summary>
-    Private Function SettingsGetValueAny(ByVal hk As String, ByVal section As String, ByVal def As VariantType) As String
+    Private Function SettingsGetValueAny(ByVal hk As String, ByVal section As String, ByVal def As Integer) As String
         'check if in setting file has an valid string among values, if not, create and save default value
         If Settings.GetValueString(hk, section, "-4894.14654351") = "-4894.14654351" Then
-            Settings.SetValue(hk, section, CInt(def))
+            Settings.SetValue(hk, section, def)
         End If
         Return Settings.GetValueString(hk, section)
     End Function
