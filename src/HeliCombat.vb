@@ -2149,7 +2149,7 @@ SkipSettings:
                             HeliList.Add(myHeli)
                             ' Passing the configuration skips the model lookup in setHeli.
                             setHeli(myHeli)
-                            Game.Console.Print("This helicopter don't have an config, an new config was created: " & myHeli.display_name.ToString)
+                            Game.Console.Print("This helicopter don't have an config, an new config was created: " & myHeli.display_name)
                         Else
                             Game.Console.Print("Enter in an helicopter first...")
                             bEditMode = False
@@ -2491,7 +2491,7 @@ SkipSettings:
                 checkIniExists()
                 WriteINI("model_name", "general", tmpHeli.model_name)
                 WriteINI("display_name", "general", tmpHeli.display_name)
-                WriteINI("soundShootCannon", "general", tmpHeli.soundShootCannon.ToString())
+                WriteINI("soundShootCannon", "general", tmpHeli.soundShootCannon)
                 ' An existing img_file entry is kept.
                 If ReadINI("img_file", "general", "") = "" Then
                     WriteINI("img_file", "general", "")
@@ -2549,12 +2549,12 @@ SkipSettings:
                         WriteINI("explodeMulti", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).explodeMulti.ToString)
                         WriteINI("flightSpeedMulti", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).flightSpeedMulti.ToString)
                         WriteINI("SimpleRocket", "minirocket_" & c.ToString(), "0")
-                        WriteINI("model_name", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).model_name.ToString)
+                        WriteINI("model_name", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).model_name)
                         WriteINI("trailSize", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).trailSize.ToString)
                         WriteINI("visibleWhenIdle", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).visibleWhenIdle.ToString)
                         WriteINI("visibleWhenFired", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).visibleWhenFired.ToString)
-                        WriteINI("flightSound", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).flightSound.ToString)
-                        WriteINI("shootSound", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).shootSound.ToString)
+                        WriteINI("flightSound", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).flightSound)
+                        WriteINI("shootSound", "minirocket_" & c.ToString(), tmpHeli.miniRocketsSetting(c - 1).shootSound)
                     End If
                 Next
                 WriteINI("div", "div4", "---------------------------------------=div")
@@ -2572,12 +2572,12 @@ SkipSettings:
                         WriteINI("explodeMulti", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).explodeMulti.ToString)
                         WriteINI("flightSpeedMulti", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).flightSpeedMulti.ToString)
                         WriteINI("SimpleRocket", "rocket_" & c.ToString(), "1")
-                        WriteINI("model_name", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).model_name.ToString)
+                        WriteINI("model_name", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).model_name)
                         WriteINI("trailSize", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).trailSize.ToString)
                         WriteINI("visibleWhenIdle", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).visibleWhenIdle.ToString)
                         WriteINI("visibleWhenFired", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).visibleWhenFired.ToString)
-                        WriteINI("flightSound", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).flightSound.ToString)
-                        WriteINI("shootSound", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).shootSound.ToString)
+                        WriteINI("flightSound", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).flightSound)
+                        WriteINI("shootSound", "rocket_" & c.ToString(), tmpHeli.rockets(c - 1).shootSound)
 
                     End If
                 Next
@@ -3395,7 +3395,7 @@ SkipSettings:
                 ' and 1000 for mini rockets.
                 If launched AndAlso readyToExplode AndAlso (Native.Function.Call(Of Boolean)("HAS_OBJECT_COLLIDED_WITH_ANYTHING", r) OrElse (Me.SimpleRocket AndAlso timeOut > 2000) OrElse (Not Me.SimpleRocket AndAlso timeOut > 1000)) Then
                     ' The blast radius is 10 × explodeMulti, also used for the pushes below.
-                    World.AddExplosion(r.Position, ExplosionType.Rocket, CSng(10 * explodeMulti), True, False, CSng(1 * explodeMulti))
+                    World.AddExplosion(r.Position, ExplosionType.Rocket, 10 * explodeMulti, True, False, 1 * explodeMulti)
                     stopSound(idSndFlight)
                     stopPTFX(PTFXExplode)
                     Native.Function.Call(Of Integer)("TRIGGER_PTFX", "exp_ship_destroy", r.Position.X, r.Position.Y, r.Position.Z, 0, 0, 0, explodeMulti * 0.3)
@@ -3476,7 +3476,7 @@ SkipSettings:
                             If target.Health < 150 Then target.PetrolTankHealth = -1
                             If target.Health <= 0 Then
                                 target.MakeProofTo(False, False, False, False, False)      '        .ExplosionProof = False
-                                World.AddExplosion(target.Position, ExplosionType.Rocket, CSng(1 * explodeMulti), True, False, CSng(1 * explodeMulti))
+                                World.AddExplosion(target.Position, ExplosionType.Rocket, 1 * explodeMulti, True, False, 1 * explodeMulti)
                                 target.Explode()
                             End If
                         End If
