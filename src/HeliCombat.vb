@@ -1024,8 +1024,7 @@ Partial Public Class HeliCombat
                         timeCheckWantedLevel = 500
                         If bCheckWantedIncrease Then
                             bCheckWantedIncrease = False
-                            Dim pedsList() As Ped = World.GetPeds(Player.Character.Position, 50)
-                            For Each lastPed As Ped In pedsList
+                            For Each lastPed As Ped In World.GetPeds(Player.Character.Position, 50)
                                 If Exists(lastPed) AndAlso lastPed <> Player.Character AndAlso lastPed.Health > 0 Then
 
                                     If Not (Native.Function.Call(Of Boolean)("IS_WANTED_LEVEL_GREATER", Player, 2)) Then
@@ -1543,18 +1542,15 @@ Partial Public Class HeliCombat
                                                 Next
 
                                                 For Each tmpR As Rocket In tmpHeli.rockets
-                                                    Dim rocketAux As Rocket
+                                                    Dim rocketAux As New Rocket
                                                     ' Takes the object of an idle rocket whose object
                                                     ' still exists; that rocket may still belong to a
                                                     ' configuration, so it keeps none. Otherwise the new
                                                     ' Rocket gets its object created by hide().
                                                     If idleRockets.Count > 0 AndAlso Exists(idleRockets(0).r) Then
-                                                        rocketAux = New Rocket
                                                         rocketAux.r = idleRockets(0).r
                                                         idleRockets(0).r = Nothing
                                                         idleRockets.RemoveAt(0)
-                                                    Else
-                                                        rocketAux = New Rocket
                                                     End If
                                                     rocketAux.mineRocket = False
                                                     rocketAux.attachOffset = tmpR.attachOffset
@@ -1921,8 +1917,9 @@ Partial Public Class HeliCombat
                 tmpR.rocket_heli = myHeli
 
                 ' Same pooling for rockets, but the object moves: the pooled rocket keeps none,
-                ' so no two rockets share one. Each one is hidden before attach, so attach starts
-                ' from a reset state.
+                ' so no two rockets share one. The pooled rocket may be tmpR itself, so the object
+                ' is held aside while it is cleared. Each one is hidden before attach, so attach
+                ' starts from a reset state.
                 If idleRockets.Count > 0 AndAlso Exists(idleRockets(0).r) Then
                     Dim pooledObject As GTA.Object = idleRockets(0).r
                     idleRockets(0).r = Nothing
@@ -1937,10 +1934,8 @@ Partial Public Class HeliCombat
             If (flaresList.Count = 0) Then
                 ' Flares are Shared across all helis and created only once, three of them. Every
                 ' entry reattaches them to the current vehicle.
-                Dim newFlares As Flares
                 For c As Int16 = 1 To 3
-                    newFlares = New Flares
-                    flaresList.Add(newFlares)
+                    flaresList.Add(New Flares)
                 Next
             End If
             For Each tmpFlares As Flares In flaresList
@@ -2720,7 +2715,6 @@ SkipSettings:
     ''' <remarks></remarks>
     Private Class NVVeh
         Public v As Vehicle = Nothing
-        Dim tmpLight As GTA.Light
         Private lights As New List(Of Light)
         Public removeTime As Double = -666
         Private vehZ As Double = 0
@@ -2749,10 +2743,7 @@ SkipSettings:
                         ' at 6. A width of 2.4 gives indexes 0 to 2, so 3 lights. Helicopter width
                         ' is quartered first.
                         For c2 = 0 To vehX
-
-                            tmpLight = New Light(System.Drawing.Color.Green, vehZ * 1.7, 1000)
-
-                            lights.Add(tmpLight)
+                            lights.Add(New Light(System.Drawing.Color.Green, vehZ * 1.7, 1000))
                             If lights.Count > 5 Then
                                 Exit For
                             End If
@@ -2761,8 +2752,7 @@ SkipSettings:
                         If lights.Count < 3 Then
 
                             ' Fewer than 3 lights get one extra.
-                            tmpLight = New Light(System.Drawing.Color.Green, vehZ * 1.7, 1000)
-                            lights.Add(tmpLight)
+                            lights.Add(New Light(System.Drawing.Color.Green, vehZ * 1.7, 1000))
 
                         End If
                         ' A car 4.5 long with 3 lights gets space = 6.5 / 3 × 0.9 = 1.95 and half
