@@ -55,19 +55,19 @@ Public Class Host
                 Case "wanted"
                     Game.LocalPlayer.WantedLevel = CInt(words(1))
                 Case "enter"
-                    Dim me_ As Ped = Game.LocalPlayer.Character
-                    Dim nearest As Vehicle = World.GetAllVehicles().OrderBy(Function(v) v.Position.DistanceTo(me_.Position)).FirstOrDefault()
+                    Dim playerPed As Ped = Game.LocalPlayer.Character
+                    Dim nearest As Vehicle = World.GetAllVehicles().OrderBy(Function(v) v.Position.DistanceTo(playerPed.Position)).FirstOrDefault()
                     If nearest IsNot Nothing Then
-                        me_.CurrentVehicle = nearest
+                        playerPed.CurrentVehicle = nearest
                         Console.WriteLine("player getting into " & nearest.ToString())
                     End If
                 Case "exit"
-                    Dim me_ As Ped = Game.LocalPlayer.Character
-                    Dim left As Vehicle = me_.CurrentVehicle
+                    Dim playerPed As Ped = Game.LocalPlayer.Character
+                    Dim left As Vehicle = playerPed.CurrentVehicle
                     If left IsNot Nothing Then
-                        me_.Detach()
-                        me_.CurrentVehicle = Nothing
-                        me_.Position = left.GetOffsetPosition(Vector3.RelativeLeft * 3).ToGround()
+                        playerPed.Detach()
+                        playerPed.CurrentVehicle = Nothing
+                        playerPed.Position = left.GetOffsetPosition(Vector3.RelativeLeft * 3).ToGround()
                         Console.WriteLine("player left " & left.ToString())
                     End If
                 Case "episode"

@@ -708,7 +708,7 @@ Partial Public Class HeliCombat
                 Try
                     Native.Function.Call("DESTROY_MOBILE_PHONE")
                     ' Each held key moves the item by this step every tick.
-                    Dim ss As Double = 0.05    'standard moviment speed
+                    Dim moveStep As Double = 0.05    'standard moviment speed
                     Dim tmpVec As Vector3
                     If selectedItem = 3 Then
                         tmpVec = myHeli.cameras(editItem).offset   'camera
@@ -736,24 +736,24 @@ Partial Public Class HeliCombat
                     Else
                         'translation moviment
                         If (Game.isKeyPressed(Keys.NumPad2)) Then   'backward
-                            tmpVec.Y = tmpVec.Y - ss
+                            tmpVec.Y = tmpVec.Y - moveStep
                         End If
                         If (Game.isKeyPressed(Keys.NumPad8)) Then   'forward
-                            tmpVec.Y = tmpVec.Y + ss
+                            tmpVec.Y = tmpVec.Y + moveStep
                         End If
                         If (Game.isKeyPressed(Keys.NumPad4)) Then   'left
-                            tmpVec.X = tmpVec.X - ss
+                            tmpVec.X = tmpVec.X - moveStep
                         End If
                         If (Game.isKeyPressed(Keys.NumPad6)) Then   'right
-                            tmpVec.X = tmpVec.X + ss
+                            tmpVec.X = tmpVec.X + moveStep
                         End If
                     End If
 
                     If (Game.isKeyPressed(Keys.PageUp)) Then   'up
-                        tmpVec.Z = tmpVec.Z + ss
+                        tmpVec.Z = tmpVec.Z + moveStep
                     End If
                     If (Game.isKeyPressed(Keys.PageDown)) Then   'down
-                        tmpVec.Z = tmpVec.Z - ss
+                        tmpVec.Z = tmpVec.Z - moveStep
                     End If
 
                     If selectedItem = 3 Then
@@ -1497,38 +1497,38 @@ Partial Public Class HeliCombat
         If timeWaitSearchEnemyHeli <= 0 Then
             timeWaitSearchEnemyHeli = 1000
             If Native.Function.Call(Of Boolean)("IS_WANTED_LEVEL_GREATER", Player, 1) Then
-                Dim bHeliOk As Boolean = False
-                For Each tmpVehPlayer As Vehicle In World.GetVehicles(Player.Character.Position, 300)
-                    If Exists(tmpVehPlayer) Then
-                        If tmpVehPlayer.Model.isHelicopter AndAlso tmpVehPlayer <> Player.Character.CurrentVehicle Then
+                Dim bSkipHeli As Boolean = False
+                For Each tmpVeh As Vehicle In World.GetVehicles(Player.Character.Position, 300)
+                    If Exists(tmpVeh) Then
+                        If tmpVeh.Model.isHelicopter AndAlso tmpVeh <> Player.Character.CurrentVehicle Then
                             ' A candidate must be a live helicopter within 300 units, not the
                             ' player's vehicle, with someone in the driver seat. It must also be
                             ' untracked so far and not carrying the player.
-                            If Exists(tmpVehPlayer.GetPedOnSeat(VehicleSeat.Driver)) AndAlso tmpVehPlayer.Health > 0 Then
-                                bHeliOk = False
+                            If Exists(tmpVeh.GetPedOnSeat(VehicleSeat.Driver)) AndAlso tmpVeh.Health > 0 Then
+                                bSkipHeli = False
                                 For Each tmpHeli As Heli In EnemyHeliList
-                                    If tmpHeli.heli = tmpVehPlayer Then
-                                        bHeliOk = True
+                                    If tmpHeli.heli = tmpVeh Then
+                                        bSkipHeli = True
                                         Exit For
                                     End If
                                 Next
-                                If Not bHeliOk Then
-                                    For Each lastP As Ped In World.GetPeds(tmpVehPlayer.Position, 20)
-                                        If Exists(lastP) AndAlso lastP.CurrentVehicle = tmpVehPlayer AndAlso lastP = Player.Character Then
-                                            bHeliOk = True
+                                If Not bSkipHeli Then
+                                    For Each lastP As Ped In World.GetPeds(tmpVeh.Position, 20)
+                                        If Exists(lastP) AndAlso lastP.CurrentVehicle = tmpVeh AndAlso lastP = Player.Character Then
+                                            bSkipHeli = True
                                             Exit For
                                         End If
                                     Next
                                 End If
-                                If Not bHeliOk Then
-                                    Dim newHeliCombatObj As Heli
+                                If Not bSkipHeli Then
+                                    Dim newEnemyHeli As Heli
                                     For Each tmpHeli As Heli In HeliList
                                         If tmpHeli.enemy Then
                                             ' Only configurations flagged enemy are used, and they
                                             ' are matched to the vehicle by model.
-                                            If tmpHeli.model = tmpVehPlayer.Model Then
-                                                newHeliCombatObj = New Heli
-                                                newHeliCombatObj.heli = tmpVehPlayer
+                                            If tmpHeli.model = tmpVeh.Model Then
+                                                newEnemyHeli = New Heli
+                                                newEnemyHeli.heli = tmpVeh
 
                                                 For Each tmpC As Cannon In tmpHeli.cannons
                                                     If tmpC.enabled Then
@@ -1537,7 +1537,7 @@ Partial Public Class HeliCombat
                                                         ' Enemy cannons use a fixed damage of 25, whatever
                                                         ' value the configuration holds.
                                                         lastCannon.damage = 25
-                                                        newHeliCombatObj.cannons.Add(lastCannon)
+                                                        newEnemyHeli.cannons.Add(lastCannon)
                                                     End If
                                                 Next
 
@@ -1554,31 +1554,31 @@ Partial Public Class HeliCombat
                                                     End If
                                                     rocketAux.mineRocket = False
                                                     rocketAux.attachOffset = tmpR.attachOffset
-                                                    rocketAux.rocket_heli = newHeliCombatObj
+                                                    rocketAux.rocket_heli = newEnemyHeli
                                                     ' mineRocket False marks an enemy rocket. That lets
                                                     ' flares divert it and lets it damage its target
                                                     ' directly on explosion. Enemy rockets fly at 0.8
                                                     ' speed.
                                                     rocketAux.flightSpeedMulti = 0.8
                                                     rocketAux.hide()
-                                                    rocketAux.attach(tmpVehPlayer)
-                                                    newHeliCombatObj.rockets.Add(rocketAux)
+                                                    rocketAux.attach(tmpVeh)
+                                                    newEnemyHeli.rockets.Add(rocketAux)
                                                     ' At most two rockets per enemy heli.
-                                                    If newHeliCombatObj.rockets.Count > 1 Then Exit For
+                                                    If newEnemyHeli.rockets.Count > 1 Then Exit For
                                                 Next
-                                                newHeliCombatObj.tblip = tmpVehPlayer.AttachBlip()
-                                                If Exists(newHeliCombatObj.tblip) Then
-                                                    newHeliCombatObj.tblip.Friendly = False
-                                                    newHeliCombatObj.tblip.Color = BlipColor.Red
+                                                newEnemyHeli.tblip = tmpVeh.AttachBlip()
+                                                If Exists(newEnemyHeli.tblip) Then
+                                                    newEnemyHeli.tblip.Friendly = False
+                                                    newEnemyHeli.tblip.Color = BlipColor.Red
                                                 End If
 
 
-                                                For Each lastP As Ped In World.GetPeds(tmpVehPlayer.Position, 20)
-                                                    If Exists(lastP) AndAlso lastP.CurrentVehicle = tmpVehPlayer Then
+                                                For Each lastP As Ped In World.GetPeds(tmpVeh.Position, 20)
+                                                    If Exists(lastP) AndAlso lastP.CurrentVehicle = tmpVeh Then
                                                         lastP.Weapons.RemoveAll()
                                                     End If
                                                 Next
-                                                EnemyHeliList.Add(newHeliCombatObj)
+                                                EnemyHeliList.Add(newEnemyHeli)
                                             End If
                                         End If
                                     Next
@@ -1748,19 +1748,19 @@ Partial Public Class HeliCombat
                     ' Any enemy rocket still homing (locked) sets off the warning sound and HUD
                     ' alarm, but only while the player is in the custom heli. The sound starts
                     ' once, after the loop, when the first homing rocket shows.
-                    Dim rocketNearPlayer As Boolean = False
+                    Dim rocketLocked As Boolean = False
                     'run enemy rockets moviment and check if the player is the target
                     For Each tmpR As Rocket In EnemyHeliList(i).rockets
                         If tmpR.launched Then
                             tmpR.fly()
                             If tmpR.locked Then
-                                rocketNearPlayer = True
+                                rocketLocked = True
                             End If
                         End If
                     Next
 
                     If isInHeli() Then
-                        If rocketNearPlayer Then
+                        If rocketLocked Then
                             bRocketHoming = True
                             bDrawMissileAlarm = True
                         End If

@@ -286,25 +286,25 @@ Namespace GTA
 
     ''' <summary>Each draw call is printed.</summary>
     Public Class Graphics
-        Private Shared Function Text(ByVal color As Drawing.Color) As String
+        Private Shared Function ColorSuffix(ByVal color As Drawing.Color) As String
             If color.IsEmpty Then Return ""
             Return String.Format(" argb({0},{1},{2},{3})", color.A, color.R, color.G, color.B)
         End Function
 
         Public Sub DrawText(ByVal s As String, ByVal x As Single, ByVal y As Single, Optional ByVal color As Drawing.Color = Nothing)
-            Game.Log(String.Format("DrawText ""{0}"" {1:0.#} {2:0.#}{3}", s, x, y, Text(color)))
+            Game.Log(String.Format("DrawText ""{0}"" {1:0.#} {2:0.#}{3}", s, x, y, ColorSuffix(color)))
         End Sub
 
         Public Sub DrawSprite(ByVal tex As Texture, ByVal x As Single, ByVal y As Single, ByVal w As Single, ByVal h As Single, ByVal rotation As Single, ByVal color As Drawing.Color)
-            Game.Log(String.Format("DrawSprite {0} {1:0.#} {2:0.#} {3:0.#}x{4:0.#} rot {5:0.##}{6}", tex, x, y, w, h, rotation, Text(color)))
+            Game.Log(String.Format("DrawSprite {0} {1:0.#} {2:0.#} {3:0.#}x{4:0.#} rot {5:0.##}{6}", tex, x, y, w, h, rotation, ColorSuffix(color)))
         End Sub
 
         Public Sub DrawLine(ByVal x1 As Single, ByVal y1 As Single, ByVal x2 As Single, ByVal y2 As Single, ByVal width As Single, ByVal color As Drawing.Color)
-            Game.Log(String.Format("DrawLine {0:0.#},{1:0.#} {2:0.#},{3:0.#} width {4:0.#}{5}", x1, y1, x2, y2, width, Text(color)))
+            Game.Log(String.Format("DrawLine {0:0.#},{1:0.#} {2:0.#},{3:0.#} width {4:0.#}{5}", x1, y1, x2, y2, width, ColorSuffix(color)))
         End Sub
 
         Public Sub DrawRectangle(ByVal x As Single, ByVal y As Single, ByVal w As Single, ByVal h As Single, ByVal color As Drawing.Color)
-            Game.Log(String.Format("DrawRectangle {0:0.#} {1:0.#} {2:0.#}x{3:0.#}{4}", x, y, w, h, Text(color)))
+            Game.Log(String.Format("DrawRectangle {0:0.#} {1:0.#} {2:0.#}x{3:0.#}{4}", x, y, w, h, ColorSuffix(color)))
         End Sub
     End Class
 
