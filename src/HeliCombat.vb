@@ -7,7 +7,7 @@ Imports System.Drawing
 Imports System.Windows.Forms
 Imports XnaInput = Microsoft.Xna.Framework.Input  'controller pad
 
-Partial Public Class HeliCombat
+Public Class HeliCombat
     Inherits Script
 
 #Region "General script variables"
@@ -55,7 +55,7 @@ Partial Public Class HeliCombat
     Dim editItem As Int16 = 0
     Dim selectedItem As Int16 = 0
     Dim maxEditItem As Int16 = 0
-    Dim bShowSpawnMenu
+    Dim bShowSpawnMenu As Boolean
     Dim SM_Item As Int16 = 0
     Shared flaresList As New List(Of Flares)
     Shared idSndBeepWarning As Integer = -1
